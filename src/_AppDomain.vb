@@ -1,0 +1,71 @@
+Imports System
+Imports System.Reflection
+Imports System.Collections.Generic
+Imports System.Runtime.InteropServices.ComTypes
+
+''' <summary>
+''' Resolves this assembly and the dynamic assemblies registered here when the runtime cannot find
+''' them.
+''' </summary>
+Friend Class _AppDomain : Inherits MarshalByRefObject
+
+  Public Sub New(factoryimpl As NetFactoryImpl, appdom As AppDomain)
+    factoryimpl_ = factoryimpl
+    ' Name stays Nothing when the current domain is used.
+    If appdom Is Nothing Then
+      appdomain_ = AppDomain.CurrentDomain
+    Else
+      appdomain_ = appdom
+      name_ = appdomain_.FriendlyName
+    End If
+  End Sub
+
+  Public ReadOnly Property Name() As String
+    Get
+      Return name_
+    End Get
+  End Property
+
+  Public Function COMInteropPath(typelib As ITypeLib, name As String) As String
+    Return ""
+  End Function
+
+  ''' <summary>
+  ''' Each enable adds a handler and each disable removes one, so the calls must be paired.
+  ''' </summary>
+  Public Sub EnableAssemblyResolve(enable As Boolean)
+    If enable Then
+      AddHandler appdomain_.AssemblyResolve, AddressOf ResolveAssembly
+    Else
+      RemoveHandler appdomain_.AssemblyResolve, AddressOf ResolveAssembly
+    End If
+  End Sub
+
+  Public Function LoadAssemblyCompiledDll(ByVal DllName As INetDllName, CallBackImpl As ComCallbackImpl) As NetBoxImpl
+    Return Nothing
+  End Function
+
+  Public Sub UnloadAssemblyCompiledDll(ByVal DllName As INetDllName)
+  End Sub
+
+  Private Function ResolveAssembly(ByVal sender As Object, ByVal args As ResolveEventArgs) As Assembly
+    ' Names are compared as full display names, including version and public key token.
+    If args.Name = System.Reflection.Assembly.GetExecutingAssembly.FullName Then
+      Return System.Reflection.Assembly.GetExecutingAssembly
+    Else
+      ' The dictionary keys are ignored here. Matching uses each assembly's FullName.
+      For Each pair As KeyValuePair(Of String, Assembly) In dynassembs_
+        If pair.Value.FullName = args.Name Then
+          Return pair.Value
+        End If
+      Next
+      Return Nothing
+    End If
+  End Function
+
+  Private factoryimpl_ As NetFactoryImpl
+  Private appdomain_ As AppDomain
+  Private name_ As String
+  Private dynassembs_ As New Dictionary(Of String, Assembly)(StringComparer.OrdinalIgnoreCase)
+
+End Class

@@ -115,12 +115,36 @@ Public Class NetDllName
         Return Me.codeid_
     End Function
 
+    Private Function DllPath() As String
+        Return IO.Path.Combine(projectpath_, DllName() & ".dll")
+    End Function
+
+    ''' <summary>
+    ''' Compiles the VB.NET sources (FileNames name them in messages) into DllPath, as a debug build
+    ''' when debug_. References: the runtime's trusted platform assemblies, this bridge, and each
+    ''' line of References (a path or an assembly name). "" on success, else the errors one a line.
+    ''' </summary>
     Public Function Compile(Sources() As String, FileNames() As String) As String Implements INetDllName.Compile
+        Dim trees = Sources.Select(Function(source, i) VisualBasicSyntaxTree.ParseText(source,
+            path:=If(FileNames IsNot Nothing AndAlso i < FileNames.Length, FileNames(i), "")))
+        Dim paths = NetContextImpl.TrustedAssemblies().Concat({GetType(NetDef).Assembly.Location}).Concat(
+            Split(If(references_, ""), vbCrLf).Where(Function(r) r.Trim() <> "").Select(Function(r) If(IO.File.Exists(r.Trim()), r.Trim(), Assembly.Load(r.Trim()).Location)))
+        Dim options As New VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary,
+            optimizationLevel:=If(debug_, OptimizationLevel.Debug, OptimizationLevel.Release))
+        Dim compilation = VisualBasicCompilation.Create(DllName(), trees, paths.Distinct().Select(Function(p) MetadataReference.CreateFromFile(p)), options)
+        Using image As New IO.MemoryStream()
+            Dim result = compilation.Emit(image)
+            If Not result.Success Then
+                Return String.Join(vbCrLf, result.Diagnostics.Where(Function(d) d.Severity = DiagnosticSeverity.Error).Select(Function(d) d.ToString()))
+            End If
+            IO.Directory.CreateDirectory(projectpath_)
+            IO.File.WriteAllBytes(DllPath(), image.ToArray())
+        End Using
         Return ""
     End Function
 
     Public Function CompiledExists() As Boolean Implements INetDllName.CompiledExists
-        Return False
+        Return IO.File.Exists(DllPath())
     End Function
 
 End Class

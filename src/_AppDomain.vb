@@ -41,11 +41,23 @@ Friend Class _AppDomain : Inherits MarshalByRefObject
     End If
   End Sub
 
+  ''' <summary>
+  ''' Loads the compiled dll, registers it for ResolveAssembly and points every public Shared _Debug
+  ''' field in it at the host's immediate window.
+  ''' </summary>
   Public Function LoadAssemblyCompiledDll(ByVal DllName As INetDllName, CallBackImpl As ComCallbackImpl) As NetBoxImpl
-    Return Nothing
+    Dim asm = Assembly.Load(IO.File.ReadAllBytes(IO.Path.Combine(DllName.ProjectPath, DllName.DllName & ".dll")))
+    dynassembs_(DllName.DllName) = asm
+    For Each t In asm.GetTypes()
+      For Each fi In t.GetFields(BindingFlags.Public Or BindingFlags.Static)
+        If fi.FieldType Is GetType(_Debug) Then fi.SetValue(Nothing, New _Debug(CallBackImpl))
+      Next
+    Next
+    Return factoryimpl_.CreateBoxImpl(asm)
   End Function
 
   Public Sub UnloadAssemblyCompiledDll(ByVal DllName As INetDllName)
+    dynassembs_.Remove(DllName.DllName)
   End Sub
 
   Private Function ResolveAssembly(ByVal sender As Object, ByVal args As ResolveEventArgs) As Assembly

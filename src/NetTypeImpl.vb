@@ -50,10 +50,16 @@ Public Class NetTypeImpl
         If vb AndAlso vbnames_.TryGetValue(t, keyword) Then Return keyword
         If t.IsArray Then Return TypeName(t.GetElementType(), vb) & "(" & New String(","c, t.GetArrayRank() - 1) & ")"
         If t.IsByRef Then Return TypeName(t.GetElementType(), vb)
-        Dim name = If(t.IsNested, TypeName(t.DeclaringType, vb) & ".", If(String.IsNullOrEmpty(t.Namespace), "", t.Namespace & ".")) & t.Name
-        If t.IsGenericType AndAlso name.Contains("`"c) Then
-            name = name.Substring(0, name.IndexOf("`"c)) & "(Of " & String.Join(", ", t.GetGenericArguments().Select(Function(a) TypeName(a, vb))) & ")"
+        If t.IsGenericParameter Then Return t.Name
+        ' A type nested in a generic type carries the outer type's arguments first.
+        Dim args = t.GetGenericArguments()
+        Dim outer = t.DeclaringType
+        If outer IsNot Nothing AndAlso outer.IsGenericTypeDefinition AndAlso t.IsConstructedGenericType Then
+            outer = outer.MakeGenericType(args.Take(outer.GetGenericArguments().Length).ToArray())
+            args = args.Skip(outer.GetGenericArguments().Length).ToArray()
         End If
+        Dim name = If(outer IsNot Nothing, TypeName(outer, vb) & ".", If(String.IsNullOrEmpty(t.Namespace), "", t.Namespace & ".")) & t.Name
+        If name.Contains("`"c) Then name = name.Substring(0, name.IndexOf("`"c)) & "(Of " & String.Join(", ", args.Select(Function(a) TypeName(a, vb))) & ")"
         Return name
     End Function
 
@@ -144,7 +150,11 @@ Public Class NetTypeImpl
     End Function
 
     Public Function GetNestedType(TypeName As String) As NetTypeImpl
-        Return factoryimpl_.FindOrCreateNetTypeImpl(type_.GetNestedType(TypeName, BindingFlags.Public Or BindingFlags.IgnoreCase), typemap_)
+        Dim nested = type_.GetNestedType(TypeName, BindingFlags.Public Or BindingFlags.IgnoreCase)
+        ' Reflection gives a generic type's nested type open: it takes this type's arguments.
+        If nested IsNot Nothing AndAlso nested.IsGenericTypeDefinition AndAlso type_.IsConstructedGenericType AndAlso
+            nested.GetGenericArguments().Length = type_.GetGenericArguments().Length Then nested = nested.MakeGenericType(type_.GetGenericArguments())
+        Return factoryimpl_.FindOrCreateNetTypeImpl(nested, typemap_)
     End Function
 
     Public Function Createable() As Boolean

@@ -385,14 +385,19 @@ Public Class NetTypeImpl
     End Function
 
     ''' <summary>
-    ''' The generic method definitions among mis, with their type arguments taken from the
-    ''' arguments' types; an argument of a host type gives the next _TypeProxy, its VT going into
-    ''' typemap at the proxy's index. Only the methods the arguments then fit are kept.
+    ''' The members of mis that the arguments fit, generic method definitions made with type
+    ''' arguments taken from the arguments' types; an argument of a host type gives the next
+    ''' _TypeProxy, its VT going into typemap at the proxy's index.
     ''' </summary>
     Private Function Instantiate(sc As _SearchCriteria, mis As IEnumerable(Of MemberInfo), ts() As Type, hostvts() As Integer, ByRef typemap As Integer()) As MemberInfo()
         Dim proxies(ts.Length - 1) As Type
         Dim result As New List(Of MemberInfo)
-        For Each method In mis.OfType(Of MethodInfo)().Where(Function(m) m.IsGenericMethodDefinition)
+        For Each mi In mis
+            Dim method = TryCast(mi, MethodInfo)
+            If method Is Nothing OrElse Not method.IsGenericMethodDefinition Then
+                If sc.Match(mi) Then result.Add(mi)
+                Continue For
+            End If
             Dim targs = method.GetGenericArguments()
             Dim inferred(targs.Length - 1) As Type
             Dim params = method.GetParameters()

@@ -59,20 +59,28 @@ Public MustInherit Class BridgeTest
         Return Context.ResolveNetType(name, matches)
     End Function
 
+    ''' <summary>
+    ''' A type of this test assembly, which the context then holds as a user assembly.
+    ''' </summary>
+    Protected Function Sample(name As String) As INetType
+        Context.AddAssembly(0, 1, Factory.LoadAssemblyFile(GetType(SampleApi).Assembly.Location))
+        Return Resolve("FendaLin.Basic.Tests." & name)
+    End Function
+
     Protected Function Bind(type As INetType, name As String, kind As Short, ParamArray args() As INetBox) As INetMember
         Dim latebound As Boolean
         Return type.Validate(Context, name, kind, args.Select(Function(a) a.GetNetType()).ToArray(), Nothing, Nothing, latebound)
     End Function
 
     ''' <summary>
-    ''' Validate, then InvokeMember (New goes with the Shared flag: it has no target); a failed
-    ''' call throws its exception.
+    ''' Validate (a set without the value), then InvokeMember (New goes with the Shared flag: it
+    ''' has no target); a failed call throws its exception.
     ''' </summary>
     Protected Function Invoke(type As INetType, target As INetBox, name As String, kind As Short, ParamArray args() As INetBox) As INetBox
         Dim byrefs As Integer
         Dim nullableresult As Boolean
         Dim ex As INetBox = Nothing
-        Dim result = Bind(type, name, kind, args).InvokeMember(target, If((kind And 15) = 3, kind Or 32S, kind), args, byrefs, nullableresult, ex)
+        Dim result = Bind(type, name, kind, If((kind And 15) = 2, {}, args)).InvokeMember(target, If((kind And 15) = 3, kind Or 32S, kind), args, byrefs, nullableresult, ex)
         If ex IsNot Nothing Then ex.ThrowException()
         Return result
     End Function

@@ -1,0 +1,137 @@
+Public Class BindingTests : Inherits BridgeTest
+
+    Private Function InvokeShared(type As INetType, name As String, ParamArray args() As Object) As Object
+        Return Invoke(type, Nothing, name, 1 Or 32S, args.Select(Function(a) Box(a)).ToArray()).GetValueRaw()
+    End Function
+
+    <Fact>
+    Public Sub EarlyBindingBuildsAndCallsAStringBuilder()
+        Dim sbtype = Resolve("StringBuilder", "System.Text")
+        Dim constructor = Bind(sbtype, "", 3, Box("Hello"))
+        Assert.False(constructor.IsMethod())
+        Dim sb = Invoke(sbtype, Nothing, "", 3, Box("Hello"))
+        Dim append = Bind(sbtype, "append", 1, Box(", world"))
+        Assert.Equal("Append", append.Name())
+        Assert.True(append.IsMethod())
+        Assert.Equal("System.String", append.ParamterNetType(0).Name())
+        Dim dimensions As Short
+        Dim vt As Integer
+        Assert.Equal("System.Text.StringBuilder", append.ResultNetType(False, dimensions, vt).Name())
+        Invoke(sbtype, sb, "Append", 1, Box(", world"))
+        Assert.Equal("Hello, world", CStr(Invoke(sbtype, sb, "ToString", 1).GetValue()))
+    End Sub
+
+    <Fact>
+    Public Sub OverloadChoiceAndArgumentsThatFitNothing()
+        Assert.Equal(7.5, CDbl(InvokeShared(Resolve("System.Math"), "Max", 3, 7.5)))
+        Assert.Equal(7L, CLng(InvokeShared(Resolve("System.Math"), "Max", 3L, 7)))
+        Dim latebound As Boolean
+        Assert.Null(Resolve("System.Math").Validate(Context, "Max", 1 Or 32S, Nothing, {8, 8}, Nothing, latebound))
+        Assert.False(latebound)
+    End Sub
+
+    <Fact>
+    Public Sub OptionalAndParamArrayArguments()
+        Assert.Equal("1-2-3", CStr(InvokeShared(Resolve("String"), "Format", "{0}-{1}-{2}", 1, 2, 3)))
+        Assert.Equal("Hi Ann", CStr(InvokeShared(Sample("SampleApi"), "Greet", "Ann")))
+        Assert.Equal("Bye Ann", CStr(InvokeShared(Sample("SampleApi"), "Greet", "Ann", "Bye")))
+    End Sub
+
+    <Fact>
+    Public Sub ByRefArgumentsAreCopiedBack()
+        Dim args() As INetBox = {Box("42"), Box(0)}
+        Dim byrefs As Integer
+        Dim nullableresult As Boolean
+        Dim ex As INetBox = Nothing
+        Dim result = Bind(Resolve("Integer"), "TryParse", 1 Or 32S, args).InvokeMember(Nothing, 1 Or 32S, args, byrefs, nullableresult, ex)
+        Assert.True(CBool(result.GetValue()))
+        Assert.Equal(2, byrefs)
+        Assert.Equal(42, CInt(args(1).GetValue()))
+    End Sub
+
+    <Fact>
+    Public Sub SetsOnAStructureAreWrittenBackIntoItsBox()
+        Dim pointtype = Sample("SamplePoint")
+        Dim point = Box(New SamplePoint())
+        Invoke(pointtype, point, "X", 2, Box(5))
+        Invoke(pointtype, point, "Y", 2, Box(6))
+        Assert.Equal(5, DirectCast(point.GetValueRaw(), SamplePoint).X)
+        Assert.Equal(6, DirectCast(point.GetValueRaw(), SamplePoint).Y)
+        Dim dimensions As Short
+        Dim vt As Integer
+        Assert.Throws(Of Exception)(Sub() Bind(Resolve("System.Collections.Generic.List(Of Integer)"), "Count", 2).ResultNetType(True, dimensions, vt))
+    End Sub
+
+    <Fact>
+    Public Sub ExtensionAndDefaultMembers()
+        Dim listtype = Resolve("List(Of Integer)", "System.Collections.Generic", "System.Linq")
+        Dim list = Box(New List(Of Integer) From {1, 2, 3})
+        Assert.Equal(3, CInt(Invoke(listtype, list, "Count", 1).GetValue()))
+        Assert.Equal(6, CInt(Invoke(listtype, list, "Sum", 1).GetValue()))
+        Dim dict = Box(New Dictionary(Of String, Integer) From {{"a", 7}})
+        Assert.Equal(7, CInt(Invoke(Resolve("Dictionary(Of String, Integer)"), dict, "", 1, Box("a")).GetValue()))
+        Dim sbtype = Resolve("System.Text.StringBuilder")
+        Assert.Equal("ToString", Bind(sbtype, "ToString", 1, Box(0)).Name())
+        Assert.Equal("H", CStr(Invoke(sbtype, Box(New Text.StringBuilder("Hi")), "ToString", 1, Box(0)).GetValue()))
+    End Sub
+
+    <Fact>
+    Public Sub HostTypedGenericArgumentComesBackAsItsVT()
+        Dim latebound As Boolean
+        Dim create = Resolve("System.Tuple").Validate(Context, "Create", 1 Or 32S, Nothing, {9}, Nothing, latebound)
+        Dim dimensions As Short
+        Dim vt As Integer
+        Dim tupletype = create.ResultNetType(False, dimensions, vt)
+        Assert.Equal(0, vt)
+        Dim item1 = tupletype.Validate(Context, "Item1", 1, Nothing, Nothing, Nothing, latebound)
+        Assert.Null(item1.ResultNetType(False, dimensions, vt))
+        Assert.Equal(9, vt)
+        Dim args = {Box("host object")}
+        Dim byrefs As Integer
+        Dim nullableresult As Boolean
+        Dim ex As INetBox = Nothing
+        Dim tuple = create.InvokeMember(Nothing, 1 Or 32S, args, byrefs, nullableresult, ex)
+        Assert.Equal("host object", CStr(item1.InvokeMember(tuple, 1, Nothing, byrefs, nullableresult, ex).GetValue()))
+    End Sub
+
+    <Fact>
+    Public Sub LateBindingUsesTheRunTimeTypes()
+        Dim objecttype = Resolve("Object")
+        Dim latebound As Boolean
+        Assert.Null(objecttype.Validate(Context, "Append", 1, Nothing, {8}, Nothing, latebound))
+        Assert.True(latebound)
+        Dim sb = Box(New Text.StringBuilder("a"))
+        Dim args = {Box("b")}
+        Dim hint As Integer
+        Dim ex As INetBox = Nothing
+        objecttype.InvokeMember(sb, Context, "append", 1, args, Nothing, hint, ex)
+        Assert.Equal("ab", CStr(objecttype.InvokeMember(sb, Context, "ToString", 1, Nothing, Nothing, hint, ex).GetValue()))
+        Assert.Equal(8, hint)
+        Assert.Null(ex)
+        objecttype.InvokeMember(sb, Context, "NoSuchMember", 1, Nothing, Nothing, hint, ex)
+        Assert.IsType(Of MissingMemberException)(ex.GetValueRaw())
+    End Sub
+
+End Class
+
+Public Class SandboxTests : Inherits BridgeTest
+
+    Public Sub New()
+        MyBase.New("System.IO" & vbCrLf & "System.Diagnostics.Process")
+    End Sub
+
+    <Fact>
+    Public Sub BlockedNamesStopTokensCallsNewAndResults()
+        Assert.False(Factory.IsTokenAllowed("System.IO.File"))
+        Assert.False(Factory.IsTokenAllowed("system.io"))
+        Assert.True(Factory.IsTokenAllowed("System.IOX"))
+        Assert.True(Factory.IsTokenAllowed("System.Diagnostics.Stopwatch"))
+        Dim ex = Assert.Throws(Of Exception)(Function() Bind(Resolve("System.IO.File"), "Exists", 1 Or 32S, Box("x")))
+        Assert.Equal("Call not allowed.", ex.Message)
+        ex = Assert.Throws(Of Exception)(Function() Bind(Resolve("System.IO.DirectoryInfo"), "", 3, Box(".")))
+        Assert.Equal("New not allowed.", ex.Message)
+        ex = Assert.Throws(Of Exception)(Function() Invoke(Sample("SampleApi"), Nothing, "MakeDirectory", 1 Or 32S))
+        Assert.Equal("Type FendaLin.Basic.Tests.SampleApi is not allowed.", ex.Message)
+    End Sub
+
+End Class

@@ -1,0 +1,45 @@
+Public Class CompileTests : Inherits BridgeTest
+
+    Private ReadOnly folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "fendalin-" & Guid.NewGuid().ToString("N"))
+
+    Private Function DllName(entrypoint As String, Optional debug As Boolean = False) As INetDllName
+        Return Factory.CreateNetDllName(folder, "7", "Hello", "", "1.0", entrypoint, debug, 0)
+    End Function
+
+    Private Const Source As String = "Module Hello" & vbCrLf & "Public Debug As FendaLin.Basic._Debug" & vbCrLf &
+        "Sub Main()" & vbCrLf & "Debug.Print(""hi "" & 6 * 7)" & vbCrLf & "Debug.Write(1)" & vbCrLf & "End Sub" & vbCrLf & "End Module"
+
+    <Fact>
+    Public Sub CompiledModuleRunsAndPrintsToTheHost()
+        Dim name = DllName("Hello.Main")
+        Assert.Matches("^Hello-[0-9a-f]{32}-7-X$", name.DllName())
+        Assert.False(name.CompiledExists())
+        Assert.Equal("", name.Compile({Source}, {"Hello.vb"}))
+        Assert.True(name.CompiledExists())
+        Dim assembly = Factory.LoadAssemblyCompiledDll(name)
+        Assert.Equal(name.DllName(), DirectCast(assembly.GetValueRaw(), Reflection.Assembly).GetName().Name)
+        Assert.Equal("", assembly.CallMain(name))
+        Assert.Equal("hi 42|1", Host.Output.ToString())
+        Dim fullname = DirectCast(assembly.GetValueRaw(), Reflection.Assembly).FullName
+        Assert.Same(assembly.GetValueRaw(), Reflection.Assembly.Load(fullname))
+        Factory.UnloadAssemblyCompiledDll(name)
+        Assert.Throws(Of IO.FileNotFoundException)(Function() Reflection.Assembly.Load(fullname))
+    End Sub
+
+    <Fact>
+    Public Sub ErrorsNameTheirFile()
+        Dim name = DllName("Broken.Main", True)
+        Assert.EndsWith("-XD", name.DllName())
+        Dim errors = name.Compile({"Module Broken" & vbCrLf & "Sub Main()" & vbCrLf & "NoSuchThing()" & vbCrLf & "End Sub" & vbCrLf & "End Module"}, {"Broken.vb"})
+        Assert.StartsWith("Broken.vb(3) : error BC30451", errors)
+        Assert.False(name.CompiledExists())
+    End Sub
+
+    <Fact>
+    Public Sub MissingEntryPointIsReported()
+        Dim name = DllName("Hello.Start")
+        name.Compile({Source}, {"Hello.vb"})
+        Assert.Equal("Entry point Hello.Start not found.", Factory.LoadAssemblyCompiledDll(name).CallMain(name))
+    End Sub
+
+End Class

@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-
 ' The interfaces through which the host (the Basic script engine) drives .NET, and ICOMCallback,
 ' through which the bridge calls the host back. Each member is the one its wrapper implements.
 

@@ -317,16 +317,25 @@ Public Class NetTypeImpl
 
 #Region "Binding"
 
-    Public Function Validate(Context As NetContextImpl, MemberName As String, InvokeKind As Short, NetTypes() As NetTypeImpl, VTs() As Integer, Names() As String, ByRef LateBound As Boolean) As NetMemberImpl
+    ''' <summary>
+    ''' The arguments' types, from NetTypes or else the VT map; hostvts gets the host types' VTs.
+    ''' </summary>
+    Private Shared Function ArgTypes(NetTypes() As NetTypeImpl, VTs() As Integer, ByRef hostvts() As Integer) As Type()
         Dim count = Math.Max(If(NetTypes Is Nothing, 0, NetTypes.Length), If(VTs Is Nothing, 0, VTs.Length))
         Dim ts(count - 1) As Type
-        Dim hostvts(count - 1) As Integer
+        ReDim hostvts(count - 1)
         For i = 0 To count - 1
             Dim nettype = If(NetTypes IsNot Nothing AndAlso i < NetTypes.Length, NetTypes(i), Nothing)
             Dim vt = If(VTs IsNot Nothing AndAlso i < VTs.Length, VTs(i), 0)
             ts(i) = If(nettype IsNot Nothing, nettype.type_, TypeOfVT(vt))
             If nettype Is Nothing AndAlso IsHostVT(vt) Then hostvts(i) = vt
         Next
+        Return ts
+    End Function
+
+    Public Function Validate(Context As NetContextImpl, MemberName As String, InvokeKind As Short, NetTypes() As NetTypeImpl, VTs() As Integer, Names() As String, ByRef LateBound As Boolean) As NetMemberImpl
+        Dim hostvts() As Integer = Nothing
+        Dim ts = ArgTypes(NetTypes, VTs, hostvts)
         Return Bind(Context, MemberName, InvokeKind, ts, hostvts, Names, LateBound)
     End Function
 
@@ -361,7 +370,8 @@ Public Class NetTypeImpl
 
         ' A member without parameters given arguments: its result type's default member.
         If ts.Length > 0 AndAlso (InvokeKind And 15) = 1 Then
-            Dim mi1 = New _SearchCriteria(Type.EmptyTypes, Nothing, False, False).FindBest(New _SearchCriteria(Type.EmptyTypes, Nothing, False, False).Search(type_, MemberName, bf))
+            Dim noargs As New _SearchCriteria(Type.EmptyTypes, Nothing, False, False)
+            Dim mi1 = noargs.FindBest(noargs.Search(type_, MemberName, bf))
             If mi1 IsNot Nothing Then
                 Dim member = factoryimpl_.FindOrCreateNetTypeImpl(ResultType(mi1), typemap).Bind(Nothing, "", 1, ts, hostvts, Names, LateBound)
                 If member IsNot Nothing Then member.MemberInfo1 = mi1
@@ -544,14 +554,9 @@ Public Class NetTypeImpl
     ''' </summary>
     Public Function ValidateDelegate(NetTypes() As NetTypeImpl, VTs() As Integer) As Boolean
         Dim params = type_.GetMethod("Invoke").GetParameters()
-        Dim count = Math.Max(If(NetTypes Is Nothing, 0, NetTypes.Length), If(VTs Is Nothing, 0, VTs.Length))
-        If count <> params.Length Then Return False
-        For i = 0 To count - 1
-            Dim nettype = If(NetTypes IsNot Nothing AndAlso i < NetTypes.Length, NetTypes(i), Nothing)
-            Dim handlertype = If(nettype IsNot Nothing, nettype.type_, TypeOfVT(If(VTs IsNot Nothing AndAlso i < VTs.Length, VTs(i), 0)))
-            If Not IsAssignableFrom(handlertype, params(i).ParameterType) Then Return False
-        Next
-        Return True
+        Dim hostvts() As Integer = Nothing
+        Dim handlertypes = ArgTypes(NetTypes, VTs, hostvts)
+        Return handlertypes.Length = params.Length AndAlso params.Select(Function(p, i) IsAssignableFrom(handlertypes(i), p.ParameterType)).All(Function(fits) fits)
     End Function
 
 #End Region

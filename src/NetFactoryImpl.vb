@@ -174,23 +174,25 @@ Public Class NetFactoryImpl
     ''' </summary>
     Friend Function MoveHandler(fromobj As Object, toobj As Object, ei As EventInfo, ComDelegate As IntPtr) As NetBoxImpl
         Dim netdelegate = If(ComDelegate = IntPtr.Zero, Nothing, GetNetDelegate(ei.EventHandlerType, ComDelegate))
-        For Each h In handlers_.FindAll(Function(x) x.Item1 Is fromobj AndAlso x.Item2.Equals(ei) AndAlso (netdelegate Is Nothing OrElse x.Item3 Is netdelegate))
-            AddRemoveHandler(h.Item1, h.Item2, h.Item3, False)
-        Next
+        RemoveHandlers(Function(h) h.Item1 Is fromobj AndAlso h.Item2.Equals(ei) AndAlso (netdelegate Is Nothing OrElse h.Item3 Is netdelegate))
         If netdelegate Is Nothing Then Return Nothing
         AddRemoveHandler(toobj, ei, netdelegate, True)
         Return CreateBoxImpl(netdelegate)
     End Function
 
     ''' <summary>
-    ''' Removes the handlers attached to obj; True when there were any.
+    ''' Removes the attached handlers that match; True when there were any.
     ''' </summary>
-    Friend Function ReleaseHandlers(obj As Object) As Boolean
-        Dim released = handlers_.FindAll(Function(h) h.Item1 Is obj)
+    Private Function RemoveHandlers(match As Predicate(Of Tuple(Of Object, EventInfo, [Delegate]))) As Boolean
+        Dim released = handlers_.FindAll(match)
         For Each h In released
             AddRemoveHandler(h.Item1, h.Item2, h.Item3, False)
         Next
         Return released.Count > 0
+    End Function
+
+    Friend Function ReleaseHandlers(obj As Object) As Boolean
+        Return RemoveHandlers(Function(h) h.Item1 Is obj)
     End Function
 
     Public Function FirePendingEvent() As Boolean
@@ -203,9 +205,7 @@ Public Class NetFactoryImpl
     ''' </summary>
     Public Function Cleanup([stop] As Boolean) As Boolean
         Dim released = delegates_.Count > 0
-        For Each obj In handlers_.Select(Function(h) h.Item1).Distinct().ToArray()
-            If ReleaseHandlers(obj) Then released = True
-        Next
+        If RemoveHandlers(Function(h) True) Then released = True
         delegates_.Clear()
         If cbkimpl_ IsNot Nothing AndAlso cbkimpl_.ClearPending() Then released = True
         If [stop] Then appdomain_.EnableAssemblyResolve(False)

@@ -81,7 +81,8 @@ Public Class NetContextImpl
 
     Private Function Knows(name As String) As Boolean
         Return ExportedTypes().Any(Function(t) t.Namespace IsNot Nothing AndAlso (String.Equals(t.Namespace, name, StringComparison.OrdinalIgnoreCase) OrElse
-            t.Namespace.StartsWith(name & ".", StringComparison.OrdinalIgnoreCase))) OrElse
+            t.Namespace.StartsWith(name & ".", StringComparison.OrdinalIgnoreCase) OrElse
+            String.Equals(Split(t.FullName, "`")(0), name, StringComparison.OrdinalIgnoreCase))) OrElse
             FindTypes(name).Count > 0 OrElse (parent_ IsNot Nothing AndAlso parent_.Knows(name))
     End Function
 
@@ -163,7 +164,8 @@ Public Class NetContextImpl
     ''' import, the bare name included.
     ''' </summary>
     Private Function Candidates(Name As String) As List(Of String)
-        Dim first = Split(Name, ".")(0)
+        ' A generic name "L`1" goes by its alias "L".
+        Dim first = Split(Split(Name, ".")(0), "`")(0)
         For Each [alias] In imports_.Aliases
             Dim parts = Split([alias], "=")
             If String.Equals(parts(0).Trim(), first, StringComparison.OrdinalIgnoreCase) Then Return New List(Of String) From {parts(1).Trim() & Mid(Name, first.Length + 1)}

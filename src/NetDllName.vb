@@ -122,25 +122,40 @@ Public Class NetDllName
     ''' <summary>
     ''' Compiles the VB.NET sources (FileNames name them in messages) into DllPath, as a debug build
     ''' when debug_. References: the runtime's trusted platform assemblies, this bridge, and each
-    ''' line of References (a path or an assembly name). "" on success, else the errors one a line.
+    ''' line of References (a path or an assembly name). "" on success, else the errors one a line,
+    ''' a line of References that cannot be found among them.
     ''' </summary>
     Public Function Compile(Sources() As String, FileNames() As String) As String Implements INetDllName.Compile
         Dim trees = Sources.Select(Function(source, i) VisualBasicSyntaxTree.ParseText(source,
             path:=If(FileNames IsNot Nothing AndAlso i < FileNames.Length, FileNames(i), "")))
+        Dim errors As New List(Of String)
         Dim paths = NetContextImpl.TrustedAssemblies().Concat({GetType(NetDef).Assembly.Location}).Concat(
-            Split(If(references_, ""), vbCrLf).Where(Function(r) r.Trim() <> "").Select(Function(r) If(IO.File.Exists(r.Trim()), r.Trim(), Assembly.Load(r.Trim()).Location)))
+            Split(If(references_, ""), vbCrLf).Where(Function(r) r.Trim() <> "").Select(Function(r) ReferencePath(r.Trim(), errors))).Where(Function(p) p IsNot Nothing).ToList()
         Dim options As New VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary,
             optimizationLevel:=If(debug_, OptimizationLevel.Debug, OptimizationLevel.Release))
         Dim compilation = VisualBasicCompilation.Create(DllName(), trees, paths.Distinct().Select(Function(p) MetadataReference.CreateFromFile(p)), options)
         Using image As New IO.MemoryStream()
             Dim result = compilation.Emit(image)
-            If Not result.Success Then
-                Return String.Join(vbCrLf, result.Diagnostics.Where(Function(d) d.Severity = DiagnosticSeverity.Error).Select(Function(d) d.ToString()))
-            End If
+            errors.AddRange(result.Diagnostics.Where(Function(d) d.Severity = DiagnosticSeverity.Error).Select(Function(d) d.ToString()))
+            If errors.Count > 0 Then Return String.Join(vbCrLf, errors)
             IO.Directory.CreateDirectory(projectpath_)
             IO.File.WriteAllBytes(DllPath(), image.ToArray())
         End Using
         Return ""
+    End Function
+
+    ''' <summary>
+    ''' The path of a References line (a path or an assembly name); Nothing, and its error in errors,
+    ''' when it cannot be found.
+    ''' </summary>
+    Private Shared Function ReferencePath(reference As String, errors As List(Of String)) As String
+        If IO.File.Exists(reference) Then Return reference
+        Try
+            Return Assembly.Load(reference).Location
+        Catch ex As IO.IOException
+            errors.Add($"error BC2017: could not find library '{reference}'")
+            Return Nothing
+        End Try
     End Function
 
     Public Function CompiledExists() As Boolean Implements INetDllName.CompiledExists

@@ -164,7 +164,9 @@ Public Class NetFactoryImpl
             handlers_.Add(Tuple.Create(obj, ei, netdelegate))
         Else
             ei.RemoveEventHandler(obj, netdelegate)
-            handlers_.RemoveAll(Function(h) h.Item1 Is obj AndAlso h.Item2.Equals(ei) AndAlso h.Item3 Is netdelegate)
+            ' .NET detaches one of the same handler a removal: one record goes.
+            Dim index = handlers_.FindIndex(Function(h) h.Item1 Is obj AndAlso h.Item2.Equals(ei) AndAlso h.Item3 Is netdelegate)
+            If index >= 0 Then handlers_.RemoveAt(index)
         End If
     End Sub
 
@@ -245,7 +247,7 @@ Public Class NetFactoryImpl
         Dim expando As IDictionary(Of String, Object) = New ExpandoObject()
         Dim fields = Split(names, vbCrLf)
         For i = 0 To UBound(fields)
-            expando(fields(i)) = If(i <= UBound(values), WrapObject(values(i)), Nothing)
+            If fields(i) <> "" Then expando(fields(i)) = If(i <= UBound(values), WrapObject(values(i)), Nothing)
         Next
         Return CreateBoxImpl(expando)
     End Function
@@ -257,7 +259,8 @@ Public Class NetFactoryImpl
     End Function
 
     Private Function IsBlocked(type As Type) As Boolean
-        Return type IsNot Nothing AndAlso IsBlocked(NetTypeImpl.TypeName(type, False))
+        ' A constructed generic type goes by its name without the "(Of ...)" part.
+        Return type IsNot Nothing AndAlso IsBlocked(Split(NetTypeImpl.TypeName(type, False), "(Of ")(0))
     End Function
 
     Public Function IsTokenAllowed(name As String) As Boolean

@@ -306,11 +306,11 @@ Public Class NetTypeImpl
     End Function
 
     ''' <summary>
-    ''' A host object's code (9, 13 or a type of the host's): a generic type argument taken from it
-    ''' becomes a _TypeProxy.
+    ''' A code of the host's types (none of 0/1/6/9/12/13/26 and no intrinsic code): a generic type
+    ''' argument taken from it becomes a _TypeProxy.
     ''' </summary>
     Private Shared Function IsHostVT(vt As Integer) As Boolean
-        Return vt > 1 AndAlso vt <> 6 AndAlso vt <> 12 AndAlso vt <> 26 AndAlso VTOf(TypeOfVT(vt)) <> vt
+        Return Not {0, 1, 6, 9, 12, 13, 26}.Contains(vt) AndAlso VTOf(TypeOfVT(vt)) <> vt
     End Function
 
 #End Region
@@ -348,6 +348,7 @@ Public Class NetTypeImpl
         Dim bf = BindingFlags.Public Or BindingFlags.IgnoreCase Or BindingFlags.FlattenHierarchy Or BindingFlags.Static
         If (InvokeKind And 15) = 3 Then
             bf = BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.CreateInstance
+            MemberName = ".ctor"
         ElseIf (InvokeKind And 32) = 0 Then
             bf = bf Or BindingFlags.Instance
         End If
@@ -467,7 +468,9 @@ Public Class NetTypeImpl
         Try
             Dim value = NetBoxImpl.Value(Box)
             Dim typeimpl = If(value Is Nothing, Me, factoryimpl_.FindOrCreateNetTypeImpl(value.GetType()))
-            Dim ts = NetBoxImpl.Values(Args).Select(Function(v) If(v Is Nothing, GetType(Object), v.GetType())).ToArray()
+            Dim ts = NetBoxImpl.Values(Args).Select(Function(v) If(v Is Nothing OrElse v Is Type.Missing, GetType(Object), v.GetType())).ToArray()
+            ' A set's value is the last argument; the search goes without it.
+            If (InvokeKind And 15) = 2 Then ts = ts.Take(ts.Length - 1).ToArray()
             Dim latebound As Boolean
             Dim member = typeimpl.Bind(Context, MemberName, InvokeKind, ts, New Integer(ts.Length - 1) {}, Names, latebound)
             If member Is Nothing Then Throw New MissingMemberException(typeimpl.Name(), MemberName)
@@ -484,16 +487,18 @@ Public Class NetTypeImpl
     End Function
 
     ''' <summary>
-    ''' The operator method on either type that the operands fit; Nothing when there is none.
+    ''' The operator method on either type that the operands fit or convert to; Nothing when there
+    ''' is none.
     ''' </summary>
     Private Function FindOperator(opname As String, operands() As Type) As NetMemberImpl
         Dim candidates = operands.Distinct().SelectMany(Function(t) t.GetMethods(BindingFlags.Public Or BindingFlags.Static))
         Dim op = candidates.FirstOrDefault(Function(m) m.Name = opname AndAlso m.GetParameters().Length = operands.Length AndAlso
-            m.GetParameters().Select(Function(p, i) IsAssignableFrom(p.ParameterType, operands(i))).All(Function(fits) fits))
+            m.GetParameters().Select(Function(p, i) IsAssignableFrom(p.ParameterType, operands(i)) OrElse IsConvertableFrom(p.ParameterType, operands(i))).All(Function(fits) fits))
         Return If(op Is Nothing, Nothing, New NetMemberImpl(factoryimpl_, type_, typemap_, op, False))
     End Function
 
     Public Function ValidateMonadicOp(Opnum As Integer) As NetMemberImpl
+        If Opnum > 2 Then Return Nothing
         Return FindOperator({"op_UnaryNegation", "op_UnaryPlus", "op_OnesComplement"}(Opnum), {type_})
     End Function
 

@@ -47,6 +47,10 @@ Public Class BindingTests : Inherits BridgeTest
         Assert.True(CBool(result.GetValue()))
         Assert.Equal(2, byrefs)
         Assert.Equal(42, CInt(args(1).GetValue()))
+        Dim sorted = Box(New SortedDictionary(Of String, Integer) From {{"a", 7}})
+        args = {Box("a"), Box(0)}
+        Bind(Resolve("SortedDictionary(Of String, Integer)", "System.Collections.Generic"), "Remove", 1, args).InvokeMember(sorted, 1, args, byrefs, nullableresult, ex)
+        Assert.Equal(7, CInt(args(1).GetValue()))
     End Sub
 
     <Fact>
@@ -73,19 +77,22 @@ Public Class BindingTests : Inherits BridgeTest
         Dim sbtype = Resolve("System.Text.StringBuilder")
         Assert.Equal("ToString", Bind(sbtype, "ToString", 1, Box(0)).Name())
         Assert.Equal("H", CStr(Invoke(sbtype, Box(New Text.StringBuilder("Hi")), "ToString", 1, Box(0)).GetValue()))
+        Assert.Null(Bind(Resolve("Dictionary(Of String, Integer)"), "", 3, Box("a")))
     End Sub
 
     <Fact>
     Public Sub HostTypedGenericArgumentComesBackAsItsVT()
         Dim latebound As Boolean
-        Dim create = Resolve("System.Tuple").Validate(Context, "Create", 1 Or 32S, Nothing, {9}, Nothing, latebound)
         Dim dimensions As Short
         Dim vt As Integer
+        Dim objectcreate = Resolve("System.Tuple").Validate(Context, "Create", 1 Or 32S, Nothing, {9}, Nothing, latebound)
+        Assert.Equal("System.Tuple(Of System.Object)", objectcreate.ResultNetType(False, dimensions, vt).Name())
+        Dim create = Resolve("System.Tuple").Validate(Context, "Create", 1 Or 32S, Nothing, {40}, Nothing, latebound)
         Dim tupletype = create.ResultNetType(False, dimensions, vt)
         Assert.Equal(0, vt)
         Dim item1 = tupletype.Validate(Context, "Item1", 1, Nothing, Nothing, Nothing, latebound)
         Assert.Null(item1.ResultNetType(False, dimensions, vt))
-        Assert.Equal(9, vt)
+        Assert.Equal(40, vt)
         Dim args = {Box("host object")}
         Dim byrefs As Integer
         Dim nullableresult As Boolean
@@ -108,6 +115,11 @@ Public Class BindingTests : Inherits BridgeTest
         Assert.Equal("ab", CStr(objecttype.InvokeMember(sb, Context, "ToString", 1, Nothing, Nothing, hint, ex).GetValue()))
         Assert.Equal(8, hint)
         Assert.Null(ex)
+        objecttype.InvokeMember(sb, Context, "Capacity", 2, {Box(100)}, Nothing, hint, ex)
+        Assert.Equal(100, DirectCast(sb.GetValueRaw(), Text.StringBuilder).Capacity)
+        Assert.Null(ex)
+        Dim instr = Resolve("Microsoft.VisualBasic.Strings").InvokeMember(Nothing, Context, "InStr", 1 Or 32S, {Box(1), Box("abc"), Box("b"), Nothing}, Nothing, hint, ex)
+        Assert.Equal(2, CInt(instr.GetValue()))
         objecttype.InvokeMember(sb, Context, "NoSuchMember", 1, Nothing, Nothing, hint, ex)
         Assert.IsType(Of MissingMemberException)(ex.GetValueRaw())
     End Sub
@@ -117,7 +129,7 @@ End Class
 Public Class SandboxTests : Inherits BridgeTest
 
     Public Sub New()
-        MyBase.New("System.IO" & vbCrLf & "System.Diagnostics.Process")
+        MyBase.New("System.IO" & vbCrLf & "System.Diagnostics.Process" & vbCrLf & "System.Collections.Generic.List" & vbCrLf & "System.Collections.ObjectModel.Collection")
     End Sub
 
     <Fact>
@@ -130,6 +142,10 @@ Public Class SandboxTests : Inherits BridgeTest
         Assert.Equal("Call not allowed.", ex.Message)
         ex = Assert.Throws(Of Exception)(Function() Bind(Resolve("System.IO.DirectoryInfo"), "", 3, Box(".")))
         Assert.Equal("New not allowed.", ex.Message)
+        ex = Assert.Throws(Of Exception)(Function() Bind(Resolve("System.Collections.Generic.List(Of Integer)"), "", 3))
+        Assert.Equal("New not allowed.", ex.Message)
+        ex = Assert.Throws(Of Exception)(Function() Bind(Resolve("System.Collections.ObjectModel.ObservableCollection(Of Integer)"), "Add", 1, Box(1)))
+        Assert.Equal("Call not allowed.", ex.Message)
         ex = Assert.Throws(Of Exception)(Function() Invoke(Sample("SampleApi"), Nothing, "MakeDirectory", 1 Or 32S))
         Assert.Equal("Type FendaLin.Basic.Tests.SampleApi is not allowed.", ex.Message)
     End Sub

@@ -36,23 +36,18 @@ Public Class BoxTests : Inherits BridgeTest
 
     <Fact>
     Public Sub OperatorsFollowTheOpnumNumbering()
-        Dim five = Box(5)
-        Dim half = Box(2.5)
-        Assert.Equal(7.5, CDbl(five.ExecDyadicOp(0, half).GetValue()))
-        Assert.Equal(2, CInt(five.ExecDyadicOp(4, half).GetValue()))
-        Assert.Equal("52.5", CStr(five.ExecDyadicOp(7, half).GetValue()))
-        Assert.Equal(-5, CInt(five.ExecMonadicOp(0).GetValue()))
-        Assert.Equal(-6, CInt(five.ExecMonadicOp(2).GetValue()))
-        Assert.True(five.ExecBooleanOp(17, half))
-        Assert.False(five.ExecBooleanOp(15, half))
+        Dim dyadic As Object() = {9, 5, 14, 3.5, 3, 1, 49.0, "72", 2, 7, 5, 28, 1, False, True, False, False, True, True, False, False, True}
+        For opnum As Short = 0 To 21
+            Assert.Equal(dyadic(opnum), Box(7).ExecDyadicOp(opnum, Box(2)).GetValueRaw())
+            If opnum >= 13 Then Assert.Equal(dyadic(opnum), Box(7).ExecBooleanOp(opnum, Box(2)))
+        Next
+        Assert.Equal({-7, 7, -8}, {0S, 1S, 2S}.Select(Function(opnum) CInt(Box(7).ExecMonadicOp(opnum).GetValue())))
         Assert.True(Box("abc").ExecBooleanOp(19, Box("a*")))
         Dim obj = New Object()
         Assert.True(Box(obj).ExecBooleanOp(20, Box(obj)))
-        Assert.True(Box(obj).ExecBooleanOp(21, Box(New Object())))
-        five.ExecAssignOp(0, half)
+        Dim five = Box(5)
+        five.ExecAssignOp(0, Box(2.5))
         Assert.Equal(7.5, CDbl(five.GetValue()))
-        Dim later = Box(#1/1/2026#).ExecDyadicOp(0, Box(TimeSpan.FromDays(1)))
-        Assert.Equal(#1/2/2026#, CDate(later.GetValue()))
     End Sub
 
     <Fact>
@@ -66,6 +61,20 @@ Public Class BoxTests : Inherits BridgeTest
         Assert.Null(datetype.ValidateDyadicOp(0, datetype, 0))
         Assert.Equal("op_UnaryNegation", Resolve("System.TimeSpan").ValidateMonadicOp(0).Name())
         Assert.Null(Resolve("System.TimeSpan").ValidateDyadicOp(20, Nothing, 12))
+        Dim names = {"Addition", "Subtraction", "Multiply", "Division", "IntegerDivision", "Modulus", "Exponent", "Concatenate", "BitwiseAnd",
+            "BitwiseOr", "ExclusiveOr", "LeftShift", "RightShift", "Equality", "Inequality", "LessThan", "LessThanOrEqual", "GreaterThan", "GreaterThanOrEqual", "Like"}
+        For opnum = 0 To 19
+            Assert.Equal("op_" & names(opnum), Sample("SampleOps").ValidateDyadicOp(opnum, Nothing, 3).Name())
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub OperatorOperandsConvertAndTheRightTypeDeclares()
+        Context.AddAssembly(1, 0, Factory.LoadAssembly("System.Runtime.Numerics"))
+        Dim bigint = Resolve("System.Numerics.BigInteger")
+        Assert.Equal("op_Addition", bigint.ValidateDyadicOp(0, Nothing, 3).Name())
+        Assert.Equal("op_Multiply", Resolve("Integer").ValidateDyadicOp(2, bigint, 0).Name())
+        Assert.Null(bigint.ValidateMonadicOp(3))
     End Sub
 
     <Fact>

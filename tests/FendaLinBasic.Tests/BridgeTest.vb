@@ -101,3 +101,70 @@ Public Class SampleApi
         Return New IO.DirectoryInfo(".")
     End Function
 End Class
+
+
+''' <summary>
+''' Declares each operator that ValidateDyadicOp names, in opnum order.
+''' </summary>
+Public Class SampleOps
+    Public Shared Operator +(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator -(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator *(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator /(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator \(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator Mod(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator ^(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator &(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator And(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator Or(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator Xor(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator <<(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator >>(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator =(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator <>(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator <(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator <=(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator >(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator >=(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+    Public Shared Operator Like(a As SampleOps, b As Integer) As Object
+        Return a
+    End Operator
+End Class

@@ -52,7 +52,7 @@ Public Class CastTests : Inherits BridgeTest
 
     <Fact>
     Public Sub NamedAndIndexedDynamicAccess()
-        Dim record = Factory.CreateDynamic("A" & vbCrLf & "B", {Box(1), Box("x")})
+        Dim record = Factory.CreateDynamic("A" & vbCrLf & "B" & vbCrLf, {Box(1), Box("x")})
         Assert.True(record.IsDynamic())
         Assert.Equal("A" & vbCrLf & "B", record.GetDynamicNames())
         Assert.Equal("x", CStr(record.GetDynamicField("B").GetValue()))

@@ -33,6 +33,8 @@ Public Class CompileTests : Inherits BridgeTest
         Dim errors = name.Compile({"Module Broken" & vbCrLf & "Sub Main()" & vbCrLf & "NoSuchThing()" & vbCrLf & "End Sub" & vbCrLf & "End Module"}, {"Broken.vb"})
         Assert.StartsWith("Broken.vb(3) : error BC30451", errors)
         Assert.False(name.CompiledExists())
+        Dim missing = Factory.CreateNetDllName(folder, "7", "Hello", "/no/such/Lib.dll", "1.0", ".", False, 0)
+        Assert.Equal("error BC2017: could not find library '/no/such/Lib.dll'", missing.Compile({Source}, {"Hello.vb"}))
     End Sub
 
     <Fact>

@@ -20,8 +20,8 @@ Public Class ContextTests : Inherits BridgeTest
         Assert.Equal(1, Matches("StringBuilder"))
         Assert.Equal("System.Collections.Generic.List(Of System.Int32)", Resolve("SCG.List(Of Integer)", "SCG=System.Collections.Generic").Name())
         Context.AddImport("System.Collections.Generic")
-        Assert.Equal("System.Collections.Generic.Dictionary(Of System.String, System.Collections.Generic.List(Of System.Int32))",
-                     Resolve("Dictionary(Of String, List(Of Integer))").Name())
+        Assert.Equal("System.Collections.Generic.Dictionary(Of System.String, System.Collections.Generic.Dictionary(Of System.String, System.Int32))",
+                     Resolve("Dictionary(Of String, Dictionary(Of String, Integer))").Name())
         Assert.Equal("System.Environment.SpecialFolder", Resolve("System.Environment.SpecialFolder").Name())
         Assert.Null(Resolve("NoSuchType"))
         Assert.Equal(0, Matches("NoSuchType"))
@@ -41,6 +41,8 @@ Public Class ContextTests : Inherits BridgeTest
         Assert.True(Context.AddImport("Text=System.Collections.Generic"))
         Assert.Null(Resolve("Text.StringBuilder"))
         Assert.NotNull(Resolve("Text.List(Of String)"))
+        Assert.True(Context.AddImport("L=System.Collections.Generic.List"))
+        Assert.Equal("System.Collections.Generic.List(Of System.Int32)", Resolve("L(Of Integer)").Name())
         Assert.False(Context.AddImport("No.Such.Namespace"))
     End Sub
 

@@ -50,6 +50,8 @@ Public Class EventTests : Inherits BridgeTest
         items.ReleaseNetDelegates()
         Add(items, "a")
         items.AddRemoveHandler(items.GetEventInfo("CollectionChanged"), Handler(1), True)
+        items.AddRemoveHandler(items.GetEventInfo("CollectionChanged"), Handler(1), True)
+        items.AddRemoveHandler(items.GetEventInfo("CollectionChanged"), Handler(1), False)
         Assert.True(Factory.Cleanup(True))
         Add(items, "b")
         Assert.Empty(Host.Calls)
@@ -76,6 +78,11 @@ Public Class EventTests : Inherits BridgeTest
         Assert.Single(Host.Calls)
         Assert.True(Factory.FirePendingEvent())
         Assert.Equal("2::5", Host.Calls(1))
+        Assert.False(Factory.FirePendingEvent())
+        other = New Threading.Thread(Sub() doubler(6))
+        other.Start()
+        other.Join()
+        Assert.True(Factory.Cleanup(False))
         Assert.False(Factory.FirePendingEvent())
     End Sub
 

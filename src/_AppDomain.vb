@@ -26,8 +26,18 @@ Friend Class _AppDomain : Inherits MarshalByRefObject
     End Get
   End Property
 
+  ''' <summary>
+  ''' The path of the type library's interop assembly, made from the library when missing, loaded
+  ''' and registered for ResolveAssembly under name.
+  ''' </summary>
   Public Function COMInteropPath(typelib As ITypeLib, name As String) As String
-    Return ""
+    Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "FendaLin", "Interop." & name & ".dll")
+    If Not IO.File.Exists(path) Then
+      IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
+      TypeLibConverter.ConvertTypeLibToAssembly(typelib, path, name)
+    End If
+    If Not dynassembs_.ContainsKey(name) Then dynassembs_(name) = Assembly.Load(IO.File.ReadAllBytes(path))
+    Return path
   End Function
 
   ''' <summary>

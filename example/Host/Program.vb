@@ -121,6 +121,10 @@ Module Program
         Dim assembly = factory.LoadAssemblyCompiledDll(dllname)
         assembly.CallMain(dllname)
 
+        ' The interop assembly of a COM type library (a stand-in library: no COM here).
+        Dim interop = factory.COMInteropPath(New TypeLib("Shop", New Guid("5B0F1C64-2F3A-4D8E-9C71-0A6E3D2B4F10"), 2, 1), "Shop")
+        Console.WriteLine("Interop assembly: " & Reflection.AssemblyName.GetAssemblyName(interop).FullName)
+
         factory.Cleanup(True)
         factory.AttachCallback(Nothing)
     End Sub

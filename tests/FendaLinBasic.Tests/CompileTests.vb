@@ -44,4 +44,18 @@ Public Class CompileTests : Inherits BridgeTest
         Assert.Equal("Entry point Hello.Start not found.", Factory.LoadAssemblyCompiledDll(name).CallMain(name))
     End Sub
 
+    <Fact>
+    Public Sub InteropAssemblyIsMadeOnceAndResolves()
+        Dim name = "Shop" & Guid.NewGuid().ToString("N")
+        Dim libguid = Guid.NewGuid()
+        Dim path = Factory.COMInteropPath(New TypeLib("Shop", libguid, 2, 1), name)
+        Assert.EndsWith("Interop." & name & ".dll", path)
+        Dim assembly = Reflection.Assembly.Load(Reflection.AssemblyName.GetAssemblyName(path))
+        Assert.Equal(New Version(2, 1, 0, 0), assembly.GetName().Version)
+        Assert.Equal(libguid.ToString(), DirectCast(assembly.GetCustomAttributes(GetType(GuidAttribute), False)(0), GuidAttribute).Value)
+        Assert.Equal(path, Factory.COMInteropPath(New TypeLib("Shop", libguid, 3, 0), name))
+        Assert.Equal(New Version(2, 1, 0, 0), Reflection.AssemblyName.GetAssemblyName(path).Version)
+        IO.File.Delete(path)
+    End Sub
+
 End Class

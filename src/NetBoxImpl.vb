@@ -105,7 +105,7 @@ Public Class NetBoxImpl
     Public Function Formatted() As String
         If value_ Is Nothing Then Return "Nothing"
         If TypeOf value_ Is String Then Return """" & CStr(value_).Replace("""", """""") & """"
-        If TypeOf value_ Is Date Then Return "#" & CDate(value_).ToString("M/d/yyyy h:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "#"
+        If TypeOf value_ Is Date Then Return "#" & CDate(value_).ToString("M/d/yyyy h:mm:ss tt", CultureInfo.InvariantCulture) & "#"
         Return ToString()
     End Function
 
@@ -221,9 +221,12 @@ Public Class NetBoxImpl
     ''' </summary>
     Public Function ExecMonadicOp(Opnum As Short) As NetBoxImpl
         Select Case Opnum
-            Case 0 : Return factoryimpl_.CreateBoxImpl(Operators.NegateObject(value_))
-            Case 1 : Return factoryimpl_.CreateBoxImpl(Operators.PlusObject(value_))
-            Case 2 : Return factoryimpl_.CreateBoxImpl(Operators.NotObject(value_))
+            Case 0
+                Return factoryimpl_.CreateBoxImpl(Operators.NegateObject(value_))
+            Case 1
+                Return factoryimpl_.CreateBoxImpl(Operators.PlusObject(value_))
+            Case 2
+                Return factoryimpl_.CreateBoxImpl(Operators.NotObject(value_))
         End Select
         Throw New ArgumentOutOfRangeException(NameOf(Opnum))
     End Function
@@ -233,28 +236,50 @@ Public Class NetBoxImpl
     ''' </summary>
     Private Shared Function Dyadic(Opnum As Short, left As Object, right As Object) As Object
         Select Case Opnum
-            Case 0 : Return Operators.AddObject(left, right)
-            Case 1 : Return Operators.SubtractObject(left, right)
-            Case 2 : Return Operators.MultiplyObject(left, right)
-            Case 3 : Return Operators.DivideObject(left, right)
-            Case 4 : Return Operators.IntDivideObject(left, right)
-            Case 5 : Return Operators.ModObject(left, right)
-            Case 6 : Return Operators.ExponentObject(left, right)
-            Case 7 : Return Operators.ConcatenateObject(left, right)
-            Case 8 : Return Operators.AndObject(left, right)
-            Case 9 : Return Operators.OrObject(left, right)
-            Case 10 : Return Operators.XorObject(left, right)
-            Case 11 : Return Operators.LeftShiftObject(left, right)
-            Case 12 : Return Operators.RightShiftObject(left, right)
-            Case 13 : Return Operators.CompareObjectEqual(left, right, False)
-            Case 14 : Return Operators.CompareObjectNotEqual(left, right, False)
-            Case 15 : Return Operators.CompareObjectLess(left, right, False)
-            Case 16 : Return Operators.CompareObjectLessEqual(left, right, False)
-            Case 17 : Return Operators.CompareObjectGreater(left, right, False)
-            Case 18 : Return Operators.CompareObjectGreaterEqual(left, right, False)
-            Case 19 : Return LikeOperator.LikeObject(left, right, CompareMethod.Binary)
-            Case 20 : Return left Is right
-            Case 21 : Return left IsNot right
+            Case 0
+                Return Operators.AddObject(left, right)
+            Case 1
+                Return Operators.SubtractObject(left, right)
+            Case 2
+                Return Operators.MultiplyObject(left, right)
+            Case 3
+                Return Operators.DivideObject(left, right)
+            Case 4
+                Return Operators.IntDivideObject(left, right)
+            Case 5
+                Return Operators.ModObject(left, right)
+            Case 6
+                Return Operators.ExponentObject(left, right)
+            Case 7
+                Return Operators.ConcatenateObject(left, right)
+            Case 8
+                Return Operators.AndObject(left, right)
+            Case 9
+                Return Operators.OrObject(left, right)
+            Case 10
+                Return Operators.XorObject(left, right)
+            Case 11
+                Return Operators.LeftShiftObject(left, right)
+            Case 12
+                Return Operators.RightShiftObject(left, right)
+            Case 13
+                Return Operators.CompareObjectEqual(left, right, False)
+            Case 14
+                Return Operators.CompareObjectNotEqual(left, right, False)
+            Case 15
+                Return Operators.CompareObjectLess(left, right, False)
+            Case 16
+                Return Operators.CompareObjectLessEqual(left, right, False)
+            Case 17
+                Return Operators.CompareObjectGreater(left, right, False)
+            Case 18
+                Return Operators.CompareObjectGreaterEqual(left, right, False)
+            Case 19
+                Return LikeOperator.LikeObject(left, right, CompareMethod.Binary)
+            Case 20
+                Return left Is right
+            Case 21
+                Return left IsNot right
         End Select
         Throw New ArgumentOutOfRangeException(NameOf(Opnum))
     End Function

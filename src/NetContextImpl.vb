@@ -192,8 +192,10 @@ Public Class NetContextImpl
         Dim start = 0
         For i = 0 To text.Length - 1
             Select Case text(i)
-                Case "("c : depth += 1
-                Case ")"c : depth -= 1
+                Case "("c
+                    depth += 1
+                Case ")"c
+                    depth -= 1
                 Case ","c
                     If depth = 0 Then
                         parts.Add(text.Substring(start, i - start))

@@ -9,7 +9,7 @@ Public Class NetFactoryImpl
     Private netutil_ As NetUtil
     Private initdata_ As Object
     Private appdomain_ As _AppDomain
-    Private cbkimpl_ As ComCallbackImpl
+    Private callbackimpl_ As ComCallbackImpl
     Private types_ As New Dictionary(Of Type, NetTypeImpl)
     Private delegates_ As New Dictionary(Of _DelegateTarget, [Delegate])
     ' Handlers attached for the host: (object, or Nothing for a Shared event; event; delegate).
@@ -39,7 +39,7 @@ Public Class NetFactoryImpl
     End Sub
 
     Friend Sub AttachCallbackImpl(cbkimpl As ComCallbackImpl)
-        cbkimpl_ = cbkimpl
+        callbackimpl_ = cbkimpl
     End Sub
 
     Public Function GetInitData() As Object
@@ -96,7 +96,7 @@ Public Class NetFactoryImpl
     End Function
 
     Public Function LoadAssemblyCompiledDll(DllName As INetDllName) As NetBoxImpl
-        Return appdomain_.LoadAssemblyCompiledDll(DllName, cbkimpl_)
+        Return appdomain_.LoadAssemblyCompiledDll(DllName, callbackimpl_)
     End Function
 
     Public Sub UnloadAssemblyCompiledDll(DllName As INetDllName)
@@ -132,7 +132,7 @@ Public Class NetFactoryImpl
     ''' Calls the host's procedure Target and converts its answer to returntype.
     ''' </summary>
     Friend Function InvokeHost(Target As IntPtr, Name As String, returntype As Type, Args() As Object) As Object
-        Dim cbkimpl = cbkimpl_
+        Dim cbkimpl = callbackimpl_
         Dim result = If(cbkimpl Is Nothing, Nothing, cbkimpl.Invoke(Target, Name, Args))
         If returntype Is GetType(Void) Then Return Nothing
         Return _Binder.Convert(result, returntype)
@@ -198,7 +198,7 @@ Public Class NetFactoryImpl
     End Function
 
     Public Function FirePendingEvent() As Boolean
-        Return cbkimpl_ IsNot Nothing AndAlso cbkimpl_.FirePendingEvent()
+        Return callbackimpl_ IsNot Nothing AndAlso callbackimpl_.FirePendingEvent()
     End Function
 
     ''' <summary>
@@ -209,7 +209,7 @@ Public Class NetFactoryImpl
         Dim released = delegates_.Count > 0
         If RemoveHandlers(Function(h) True) Then released = True
         delegates_.Clear()
-        If cbkimpl_ IsNot Nothing AndAlso cbkimpl_.ClearPending() Then released = True
+        If callbackimpl_ IsNot Nothing AndAlso callbackimpl_.ClearPending() Then released = True
         If [stop] Then appdomain_.EnableAssemblyResolve(False)
         Return released
     End Function

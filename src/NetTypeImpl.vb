@@ -74,20 +74,34 @@ Public Class NetTypeImpl
         If t Is Nothing OrElse t.IsEnum Then Return 0
         If t Is GetType(Object) Then Return 12
         Select Case Type.GetTypeCode(t)
-            Case TypeCode.Boolean : Return 11
-            Case TypeCode.Byte : Return 17
-            Case TypeCode.SByte : Return 16
-            Case TypeCode.Int16 : Return 2
-            Case TypeCode.UInt16 : Return 18
-            Case TypeCode.Int32 : Return 3
-            Case TypeCode.UInt32 : Return 19
-            Case TypeCode.Int64 : Return 20
-            Case TypeCode.UInt64 : Return 21
-            Case TypeCode.Single : Return 4
-            Case TypeCode.Double : Return 5
-            Case TypeCode.Decimal : Return 14
-            Case TypeCode.DateTime : Return 7
-            Case TypeCode.String : Return 8
+            Case TypeCode.Boolean
+                Return 11
+            Case TypeCode.Byte
+                Return 17
+            Case TypeCode.SByte
+                Return 16
+            Case TypeCode.Int16
+                Return 2
+            Case TypeCode.UInt16
+                Return 18
+            Case TypeCode.Int32
+                Return 3
+            Case TypeCode.UInt32
+                Return 19
+            Case TypeCode.Int64
+                Return 20
+            Case TypeCode.UInt64
+                Return 21
+            Case TypeCode.Single
+                Return 4
+            Case TypeCode.Double
+                Return 5
+            Case TypeCode.Decimal
+                Return 14
+            Case TypeCode.DateTime
+                Return 7
+            Case TypeCode.String
+                Return 8
         End Select
         Return 0
     End Function
@@ -298,8 +312,10 @@ Public Class NetTypeImpl
     ''' </summary>
     Private Shared Function TypeOfVT(vt As Integer) As Type
         Select Case vt
-            Case 6 : Return GetType(Decimal)
-            Case 26 : Return GetType(_Delegate)
+            Case 6
+                Return GetType(Decimal)
+            Case 26
+                Return GetType(_Delegate)
         End Select
         Dim t = vbnames_.Keys.FirstOrDefault(Function(k) VTOf(k) = vt AndAlso vt <> 0)
         Return If(t, GetType(Object))
@@ -388,9 +404,12 @@ Public Class NetTypeImpl
 
     Private Shared Function ResultType(mi As MemberInfo) As Type
         Select Case mi.MemberType
-            Case MemberTypes.Method : Return DirectCast(mi, MethodInfo).ReturnType
-            Case MemberTypes.Property : Return DirectCast(mi, PropertyInfo).PropertyType
-            Case MemberTypes.Field : Return DirectCast(mi, FieldInfo).FieldType
+            Case MemberTypes.Method
+                Return DirectCast(mi, MethodInfo).ReturnType
+            Case MemberTypes.Property
+                Return DirectCast(mi, PropertyInfo).PropertyType
+            Case MemberTypes.Field
+                Return DirectCast(mi, FieldInfo).FieldType
         End Select
         Return Nothing
     End Function

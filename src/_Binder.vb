@@ -1,6 +1,7 @@
 ''' <summary>
-''' Converts the script's values to the parameter types while a member is invoked, and picks
-''' members through _SearchCriteria.
+''' Converts the script's values to the parameter types while a member is invoked (MethodBase.Invoke
+''' and FieldInfo.SetValue call only ChangeType); _SearchCriteria picks the members, so the rest
+''' hands on to Type.DefaultBinder.
 ''' </summary>
 Friend Class _Binder : Inherits Binder
 
@@ -31,31 +32,24 @@ Friend Class _Binder : Inherits Binder
         Return Convert(value, type)
     End Function
 
-    Private Shared Function TypesOf(values() As Object) As Type()
-        Return If(values, New Object() {}).Select(Function(v) If(v Is Nothing, GetType(Object), v.GetType())).ToArray()
-    End Function
-
     Public Overrides Function BindToMethod(bindingAttr As BindingFlags, match() As MethodBase, ByRef args() As Object, modifiers() As ParameterModifier, culture As CultureInfo, names() As String, ByRef state As Object) As MethodBase
-        state = Nothing
-        Return DirectCast(New _SearchCriteria(TypesOf(args), names, False, False).FindBest(match), MethodBase)
+        Return Type.DefaultBinder.BindToMethod(bindingAttr, match, args, modifiers, culture, names, state)
     End Function
 
     Public Overrides Function BindToField(bindingAttr As BindingFlags, match() As FieldInfo, value As Object, culture As CultureInfo) As FieldInfo
-        Return DirectCast(New _SearchCriteria(Type.EmptyTypes, Nothing, False, False).FindBest(match), FieldInfo)
+        Return Type.DefaultBinder.BindToField(bindingAttr, match, value, culture)
     End Function
 
     Public Overrides Function SelectMethod(bindingAttr As BindingFlags, match() As MethodBase, types() As Type, modifiers() As ParameterModifier) As MethodBase
-        Return DirectCast(New _SearchCriteria(types, Nothing, False, False).FindBest(match), MethodBase)
+        Return Type.DefaultBinder.SelectMethod(bindingAttr, match, types, modifiers)
     End Function
 
     Public Overrides Function SelectProperty(bindingAttr As BindingFlags, match() As PropertyInfo, returnType As Type, indexes() As Type, modifiers() As ParameterModifier) As PropertyInfo
-        Return DirectCast(New _SearchCriteria(If(indexes, Type.EmptyTypes), Nothing, False, False).FindBest(match), PropertyInfo)
+        Return Type.DefaultBinder.SelectProperty(bindingAttr, match, returnType, indexes, modifiers)
     End Function
 
-    ''' <summary>
-    ''' BindToMethod keeps the arguments in their order, so there is nothing to put back.
-    ''' </summary>
     Public Overrides Sub ReorderArgumentArray(ByRef args() As Object, state As Object)
+        Type.DefaultBinder.ReorderArgumentArray(args, state)
     End Sub
 
 End Class

@@ -2,7 +2,7 @@
 ''' A host object seen as a .NET interface (ModuleCast): each call goes to the host's procedure
 ''' punk_ with the method's name and arguments, the answer converted to the return type.
 ''' </summary>
-Public Class _ModuleProxy : Inherits DispatchProxy
+Friend Class _ModuleProxy : Inherits DispatchProxy
 
     Friend factoryimpl_ As NetFactoryImpl
     Friend punk_ As IntPtr

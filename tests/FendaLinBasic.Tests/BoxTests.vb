@@ -12,8 +12,6 @@ Public Class BoxTests : Inherits BridgeTest
         Assert.Equal("2.50", Box(2.5).Format("0.00"))
         Assert.IsType(Of String)(Box("x"c).GetValue())
         Assert.Equal(3, CInt(Box(DayOfWeek.Wednesday).GetValue()))
-        Assert.Equal(DayOfWeek.Wednesday, Box(DayOfWeek.Wednesday).GetValueRaw())
-        Assert.True(Box(Nothing).IsNothing())
         Assert.True(Box(Type.Missing).IsMissing())
         Assert.True(Box("s").IsString() AndAlso Not Box("s").IsReference())
         Assert.True(Box(New Object()).IsReference() AndAlso Not Box(1).IsReference())

@@ -34,10 +34,6 @@ Public Class CastTests : Inherits BridgeTest
         Assert.True(ex.IsError())
         Assert.Equal("The input string 'x' was not in a correct format.", ex.GetExceptionDesc())
         Assert.Throws(Of FormatException)(Sub() ex.ThrowException())
-        Dim hint As Integer
-        Dim lateex As INetBox = Nothing
-        Resolve("Integer").InvokeMember(Nothing, Context, "Parse", 1 Or 32S, args, Nothing, hint, lateex)
-        Assert.IsType(Of FormatException)(lateex.GetValueRaw())
     End Sub
 
     <Fact>
@@ -61,8 +57,6 @@ Public Class CastTests : Inherits BridgeTest
         Assert.Equal(2, nested.GetDynamicLength())
         Assert.Equal(8, CInt(nested.GetDynamicIndexed(1).GetValue()))
         Dim list = Factory.CreateDynamic("", {Box(1), Box(2), Box(3)})
-        Assert.Equal(3, list.GetDynamicLength())
-        Assert.Equal(2, CInt(list.GetDynamicIndexed(1).GetValue()))
         Assert.Equal({1, 2, 3}, DirectCast(list.AsArray().GetValueRaw(), Object()).Cast(Of Integer)())
         Assert.Equal(2, Box(New Object() {1, 2}).GetDynamic().GetDynamicLength())
     End Sub

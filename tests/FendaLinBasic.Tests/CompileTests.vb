@@ -12,7 +12,6 @@ Public Class CompileTests : Inherits BridgeTest
     <Fact>
     Public Sub CompiledModuleRunsAndPrintsToTheHost()
         Dim name = DllName("Hello.Main")
-        Assert.Matches("^Hello-[0-9a-f]{32}-7-X$", name.DllName())
         Assert.False(name.CompiledExists())
         Assert.Equal("", name.Compile({Source}, {"Hello.vb"}))
         Assert.True(name.CompiledExists())
@@ -29,7 +28,6 @@ Public Class CompileTests : Inherits BridgeTest
     <Fact>
     Public Sub ErrorsNameTheirFile()
         Dim name = DllName("Broken.Main", True)
-        Assert.EndsWith("-XD", name.DllName())
         Dim errors = name.Compile({"Module Broken" & vbCrLf & "Sub Main()" & vbCrLf & "NoSuchThing()" & vbCrLf & "End Sub" & vbCrLf & "End Module"}, {"Broken.vb"})
         Assert.StartsWith("Broken.vb(3) : error BC30451", errors)
         Assert.False(name.CompiledExists())

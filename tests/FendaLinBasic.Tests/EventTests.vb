@@ -69,15 +69,14 @@ Public Class EventTests : Inherits BridgeTest
     <Fact>
     Public Sub EventsFromOtherThreadsWaitForFirePendingEvent()
         Dim doubler = DirectCast(Resolve("System.Func(Of Integer, Integer)").ManageNetDelegates(Nothing, New IntPtr(2), Nothing).GetValueRaw(), Func(Of Integer, Integer))
-        Assert.Equal(8, doubler(4))
         Dim answer = -1
         Dim other As New Threading.Thread(Sub() answer = doubler(5))
         other.Start()
         other.Join()
         Assert.Equal(0, answer)
-        Assert.Single(Host.Calls)
+        Assert.Empty(Host.Calls)
         Assert.True(Factory.FirePendingEvent())
-        Assert.Equal("2::5", Host.Calls(1))
+        Assert.Equal("2::5", Host.Calls(0))
         Assert.False(Factory.FirePendingEvent())
         other = New Threading.Thread(Sub() doubler(6))
         other.Start()

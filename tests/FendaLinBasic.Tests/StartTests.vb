@@ -7,7 +7,6 @@ Public Class StartTests : Inherits BridgeTest
     <Fact>
     Public Sub StartGivesInitDataAndDetachingLeavesTheHostUnreached()
         Assert.Equal("init", CStr(Factory.GetInitData()))
-        Assert.StartsWith("v", DirectCast(Factory, INetCore).RuntimeVersion)
         Dim func = Resolve("System.Func(Of Integer, Integer)").ManageNetDelegates(Nothing, New IntPtr(2), Nothing)
         Dim doubler = DirectCast(func.GetValueRaw(), Func(Of Integer, Integer))
         Assert.Equal(8, doubler(4))

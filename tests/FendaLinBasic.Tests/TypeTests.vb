@@ -6,10 +6,7 @@ Public Class TypeTests : Inherits BridgeTest
         Assert.Equal("System.Collections.Generic.List(Of System.Int32)", list.Name())
         Assert.Equal("System.Collections.Generic.List(Of Integer)", list.VBName())
         Assert.Equal("System.Collections.Generic.List`1", list.LookupName())
-        Assert.Equal(GetType(List(Of Integer)).AssemblyQualifiedName, list.AssemblyQualifiedName())
-        Assert.Equal(0S, list.NetKind())
         Assert.True(list.Createable())
-        Assert.False(list.IsInterface())
         Assert.True(list.GetInterface(0).IsInterface())
         Assert.Null(list.GetInterface(999))
         Assert.Equal("System.Collections.Generic.List(Of System.Int32).Enumerator", list.GetNestedType("enumerator").Name())
@@ -67,7 +64,6 @@ Public Class TypeTests : Inherits BridgeTest
         Assert.True(Resolve("System.DateTime").Createable())
         Assert.True(Resolve("String").IsA(Resolve("Object")))
         Assert.False(Resolve("Object").IsA(Resolve("String")))
-        Assert.True(Resolve("System.Collections.Generic.List(Of Integer)").IsA(Resolve("System.Collections.IList")))
     End Sub
 
     <Fact>

@@ -64,6 +64,7 @@ Public Class ImportDefs
             If ImportDefs.IsAnAlias(importLoc) Then
                 If Not aliases_.Contains(importLoc) Then
                     aliases_.Add(importLoc)
+                    revaliases_ = Nothing
                 End If
             ElseIf Not Me.Imps.Exists(Function(value As String) String.Compare(value, importLoc, True) = 0) Then
                 If Not imps_.Contains(importLoc) Then

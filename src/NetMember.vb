@@ -35,6 +35,7 @@ Public Class NetMember
         Dim result = memberimpl_.InvokeMember(NetBox.Impl(Box), invokekind, impls, ByRefs, NullableResult, impl)
         Ex = NetBox.Wrap(impl)
         ' Bit 2 of invokekind marks a set, and a set never copies by-ref values back into Args.
+        ' A call that succeeded has already written them into these same boxes (NetMemberImpl).
         If Ex IsNot Nothing AndAlso (invokekind And 2) = 0 AndAlso ByRefs <> 0 Then
             NetBox.CopyBack(Args, impls, ByRefs)
         End If

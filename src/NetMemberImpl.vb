@@ -266,8 +266,9 @@ Public Class NetMemberImpl
                             result = method.Invoke(obj, BindingFlags.Default, binder, Values, Nothing)
                         Else
                             result = method.Invoke(vt, BindingFlags.Default, binder, Values, Nothing)
-                            ' Box was a primitive datatype. Assign the value after change.
-                            boximpl.SetValue(obj)
+                            ' Box was a primitive datatype. Assign the value after change, unless it
+                            ' came from memberinfo1_ and is not the box's own.
+                            If memberinfo1_ Is Nothing Then boximpl.SetValue(obj)
                         End If
                         ' Only a declared Object return has its actual value checked.
                         If method.ReturnType Is GetType(Object) AndAlso Not factoryimpl_.IsResultAllowed(result) Then
@@ -310,8 +311,9 @@ Public Class NetMemberImpl
                             field.SetValue(obj, Values(0), BindingFlags.Default, binder, Nothing)
                         Else
                             field.SetValue(vt, Values(0), BindingFlags.Default, binder, Nothing)
-                            ' Box was a primitive datatype. Assign the value after change.
-                            boximpl.SetValue(obj)
+                            ' Box was a primitive datatype. Assign the value after change, unless it
+                            ' came from memberinfo1_ and is not the box's own.
+                            If memberinfo1_ Is Nothing Then boximpl.SetValue(obj)
                         End If
                     Else
                         result = field.GetValue(obj)

@@ -56,7 +56,8 @@ Public Class NetType
         Dim result = typeimpl_.InvokeMember(NetBox.Impl(Box), NetContext.Impl(Context), MemberName, InvokeKind, impls, Names, Hint, impl)
         Ex = NetBox.Wrap(impl)
         ' Passes -1, with every bit of the mask set, whereas NetMember passes the mask its member
-        ' computed. Sets (bit 2) never copy back.
+        ' computed. Sets (bit 2) never copy back. A call that succeeded has already written the
+        ' by-ref values into these same boxes (NetMemberImpl).
         If Ex IsNot Nothing AndAlso (InvokeKind And 2) = 0 Then
             NetBox.CopyBack(Args, impls, -1)
         End If

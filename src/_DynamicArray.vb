@@ -35,9 +35,9 @@ Friend Class _DynamicArray : Inherits DynamicObject : Implements IEnumerable
   End Property
 
   Public Overrides Function TryConvert(binder As ConvertBinder, ByRef result As Object) As Boolean
-    ' Hands back the backing array itself, not a copy, when Object() is assignable from the
-    ' requested type.
-    If values_.GetType().IsAssignableFrom(binder.Type) Then
+    ' Hands back the backing array itself, not a copy, when the requested type is assignable from
+    ' Object().
+    If binder.Type.IsAssignableFrom(values_.GetType()) Then
       result = values_
       Return True
     Else

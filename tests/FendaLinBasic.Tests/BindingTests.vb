@@ -58,6 +58,9 @@ Public Class BindingTests : Inherits BridgeTest
         Invoke(pointtype, point, "Y", 2, Box(6))
         Assert.Equal(5, DirectCast(point.GetValueRaw(), SamplePoint).X)
         Assert.Equal(6, DirectCast(point.GetValueRaw(), SamplePoint).Y)
+        Dim pair = Box(New KeyValuePair(Of String, ArraySegment(Of Integer))("k", New ArraySegment(Of Integer)({4, 5})))
+        Assert.Equal(5, CInt(Invoke(pair.GetNetType(), pair, "Value", 1, Box(1)).GetValue()))
+        Assert.IsType(Of KeyValuePair(Of String, ArraySegment(Of Integer)))(pair.GetValueRaw())
     End Sub
 
     <Fact>

@@ -58,6 +58,7 @@ Public Class CastTests : Inherits BridgeTest
         Assert.Equal(8, CInt(nested.GetDynamicIndexed(1).GetValue()))
         Dim list = Factory.CreateDynamic("", {Box(1), Box(2), Box(3)})
         Assert.Equal({1, 2, 3}, DirectCast(list.AsArray().GetValueRaw(), Object()).Cast(Of Integer)())
+        Assert.IsType(Of Object())(CTypeDynamic(list.GetValueRaw(), GetType(IList)))
         Assert.Equal(2, Box(New Object() {1, 2}).GetDynamic().GetDynamicLength())
     End Sub
 

@@ -18,9 +18,9 @@ Public Class NetMember
     ''' A Nothing impl gives Nothing rather than an empty wrapper, so callers can test the result
     ''' directly.
     ''' </summary>
-    Friend Shared Function Wrap(typeimpl As NetMemberImpl) As NetMember
-        If typeimpl Is Nothing Then Return Nothing
-        Return New NetMember(typeimpl)
+    Friend Shared Function Wrap(memberimpl As NetMemberImpl) As NetMember
+        If memberimpl Is Nothing Then Return Nothing
+        Return New NetMember(memberimpl)
     End Function
 
     Function Name() As String Implements INetMember.Name

@@ -25,7 +25,7 @@ Public Class NetMemberImpl
         End Set
     End Property
 
-    Public Sub New(factoryimpl As NetFactoryImpl, type2 As Type, typemap As Integer(), memberinfo2 As MemberInfo, extension As Boolean)
+    Public Sub New(factoryimpl As NetFactoryImpl, type As Type, typemap As Integer(), memberinfo2 As MemberInfo, extension As Boolean)
         factoryimpl_ = factoryimpl
         memberinfo2_ = memberinfo2
         typemap_ = typemap
@@ -33,7 +33,7 @@ Public Class NetMemberImpl
         Dim resulttype As Type = Nothing
         ' The allowance check sees the member before Deproxy, and it throws before any result type
         ' is recorded.
-        If Not factoryimpl_.IsMemberAllowed(type2, memberinfo2) Then
+        If Not factoryimpl_.IsMemberAllowed(type, memberinfo2) Then
             If memberinfo2.MemberType = MemberTypes.Constructor Then Throw New Exception("New not allowed.") Else Throw New Exception("Call not allowed.")
         End If
         Select Case memberinfo2_.MemberType

@@ -56,19 +56,17 @@ Public Class ImportDefs
     End Sub
 
     Public Sub Add(import As String)
-        Dim importLoc = import 'Needed for lambda.
-
-        If Not String.IsNullOrEmpty(importLoc) Then
+        If Not String.IsNullOrEmpty(import) Then
             ' Imports are kept free of duplicates while ignoring case. Aliases only skip exact
             ' duplicates.
-            If ImportDefs.IsAnAlias(importLoc) Then
-                If Not aliases_.Contains(importLoc) Then
-                    aliases_.Add(importLoc)
+            If ImportDefs.IsAnAlias(import) Then
+                If Not aliases_.Contains(import) Then
+                    aliases_.Add(import)
                     revaliases_ = Nothing
                 End If
-            ElseIf Not Me.Imps.Exists(Function(value As String) String.Compare(value, importLoc, True) = 0) Then
-                If Not imps_.Contains(importLoc) Then
-                    imps_.Add(importLoc)
+            ElseIf Not Me.Imps.Exists(Function(value As String) String.Compare(value, import, True) = 0) Then
+                If Not imps_.Contains(import) Then
+                    imps_.Add(import)
                 End If
             End If
         End If

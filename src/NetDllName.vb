@@ -59,10 +59,9 @@ Public Class NetDllName
         Me.entrypoint_ = EntryPoint
         Me.debug_ = debug
         Me.codeid_ = codeid
-        Dim loc As String = ""
         ' Only path, references, version, entry point and debug flag feed the hash. Compile id,
         ' library name and code id do not; the compile id appears in DllName instead.
-        Me.hash_ = getMd5Hash(Me.projectpath_ & vbCrLf & Me.references_ & Me.wwversion_ & Me.entrypoint_ & Me.debug_ & loc)
+        Me.hash_ = getMd5Hash(Me.projectpath_ & vbCrLf & Me.references_ & Me.wwversion_ & Me.entrypoint_ & Me.debug_)
     End Sub
 
     ''' <summary>

@@ -237,7 +237,7 @@ Friend Class _SearchCriteria
     Next i
 
     ' Ties go to the overload with fewer parameters.
-    score -= CType(pis.Length, Integer)
+    score -= pis.Length
 
     Return score
   End Function
@@ -340,13 +340,13 @@ Friend Class _SearchCriteria
 
     ns = IsUnsigned(paramcd)
     ' Unsigned parameters use the unsigned chains.
-    promote = DirectCast(IIf(ns, DirectCast(upromote_, Object), DirectCast(promote_, Object)), TypeCode())
+    promote = If(ns, upromote_, promote_)
 
     score = PromoteScore(promote, argcd, paramcd)
     If score < 0 Then
       Return score - 10000
     Else
-      demote = DirectCast(IIf(ns, DirectCast(udemote_, Object), DirectCast(demote_, Object)), TypeCode())
+      demote = If(ns, udemote_, demote_)
 
       score = PromoteScore(demote, argcd, paramcd)
       If score < 0 Then
